@@ -1,0 +1,110 @@
+Module MangosConfProcessor
+    Public Structure ConnectionString
+        Public Data() As String
+    End Structure
+
+    ''' <summary>
+    ''' Reads the config byte by byte, ending lines at CR or LF; bytes outside 32 to 127 are
+    ''' dropped.
+    ''' </summary>
+    Public Sub ProcessMangosConf(ByRef objApp As CApplication)
+        ' Обрабатывает конфигурационный файл приложения
+
+        Dim EnvironmentFile As Integer
+        Dim BufferString, Temp1, Temp2, ConfLogFile, ConfLogsDir As String
+        Dim CommentPos As Integer
+        Dim tempChar As Byte
+        Dim App As CApplication
+
+        EnvironmentFile = FreeFile()
+        Temp1 = objApp.ConfPath
+        FileOpen(EnvironmentFile, Temp1, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
+
+        ConfLogsDir = ""
+        ConfLogFile = ""
+
+        Do While Not EOF(EnvironmentFile)
+            BufferString = ""
+            ' Zero keeps the first pass from appending; each pass appends the byte read on the
+            ' pass before.
+            tempChar = 0
+            Do
+                If tempChar >= 32 And tempChar <= 127 Then BufferString &= Chr(tempChar)
+                FileGet(EnvironmentFile, tempChar)
+            Loop While Not EOF(EnvironmentFile) And tempChar <> 13 And tempChar <> 10
+            ' Adds the last byte read, needed at end of file where no line break follows.
+            If tempChar >= 32 And tempChar <= 127 Then BufferString &= Chr(tempChar)
+
+            BufferString = Trim(BufferString)
+
+            If Left(BufferString, 1) = "#" Or BufferString = "" Then Continue Do
+            If Left$(BufferString, 1) = "[" And Right$(BufferString, 1) = "]" Then 'включение раздела
+                Continue Do
+            Else
+                CommentPos = InStr(BufferString, "=")
+                ' A non-comment line without "=" aborts the whole parse.
+                If CommentPos = 0 Then Err.Raise(-1, , "Ошибка в файле конфигурации: " & Temp1)
+
+                Temp2 = Trim(Mid$(BufferString, CommentPos + 1))
+                BufferString = LCase(Trim(Left$(BufferString, CommentPos - 1)))
+
+                If Left(Temp2, 1) = """" And Right(Temp2, 1) = """" Then Temp2 = Mid(Temp2, 2, Temp2.Length - 2)
+                ' Keys match in any case; unknown keys are ignored and a repeated key keeps its
+                ' last value.
+                Select Case BufferString
+                    Case "logsdir"
+                        ConfLogsDir = Temp2
+                    Case "logfile"
+                        ConfLogFile = Temp2
+                    Case "logtimestamp"
+                        objApp.LogTimeStamp = CBool(Temp2)
+                    Case "logindatabaseinfo"
+                        objApp.LoginConnectionString = Temp2
+                    Case "worlddatabaseinfo"
+                        objApp.WorldConnectionString = Temp2
+                    Case "characterdatabaseinfo"
+                        objApp.CharactersConnectionString = Temp2
+                End Select
+            End If
+
+        Loop
+
+        FileClose(EnvironmentFile)
+
+        If ConfLogFile <> "" Then
+            ConfLogsDir = My.Computer.FileSystem.CombinePath(objApp.WorkingDir, ConfLogsDir)
+            ConfLogFile = My.Computer.FileSystem.CombinePath(ConfLogsDir, ConfLogFile)
+
+            ' Paths compare case-insensitively, so a server already holding this file in another
+            ' letter case still clashes.
+            For Each App In Apps
+                If StrComp(App.LogFile, ConfLogFile, CompareMethod.Text) = 0 Then
+                    Err.Raise(-1, , "Сервера не могут использовать один и тот же лог-файл")
+                End If
+            Next
+
+            objApp.LogFile = ConfLogFile
+        Else
+            OutLog(Target(objApp.Name), NewCData("Настоятельно рекомендуется включить лог-файл!", cfontWarning))
+        End If
+    End Sub
+    ' Обрабатывает строку подключения к БД, избавляя её от лишних пробелов
+    Public Function ProcessConnectionString(ByVal Str As String) As ConnectionString
+        Dim i, j As Integer
+        Dim Temp As String
+
+        ' Splits on ";" only and keeps spaces: "host;3306;;db" yields four entries, the third
+        ' Nothing.
+        ProcessConnectionString.Data = New String(0) {}
+        j = 0
+        For i = 1 To Str.Length
+            Temp = Mid(Str, i, 1)
+            If Temp = ";" Then
+                j += 1
+                ReDim Preserve ProcessConnectionString.Data(j)
+            Else
+                ProcessConnectionString.Data(j) &= Temp
+            End If
+        Next
+    End Function
+End Module
