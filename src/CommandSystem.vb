@@ -87,7 +87,7 @@ Err:
         ShowCommand("Enable ""name""", pEnable, "Запустить сервер")
         ShowCommand("Disable ""name""", pDisable, "Завершить сервер")
         ShowCommand("Restart ""name""", pRestart, "Перезапустить сервер")
-        ShowCommand("FullRestart", pRestart, "Перезапуск рестартера с перезагрузкой конфигурации")
+        ShowCommand("FullRestart", pFullRestart, "Перезапуск рестартера с перезагрузкой конфигурации")
         ShowCommand("Quit", pQuit, "Завершить все сервера и MangoRestart")
         OutLog()
     End Sub

@@ -30,7 +30,7 @@ Module Configuration
             ' Every line read is kept, the failing one included, each ending with CRLF.
             ConfigDump += FileLine + vbCrLf
 
-            Command = CommandProcessor.ProcessCommand(FileLine, True, True)
+            Command = CommandProcessor.ProcessCommand(FileLine, True, True, False)
 
             Select Case Command.CommmandName
 
@@ -210,6 +210,7 @@ FileSyntaxError:
             objMysqlSession.MysqlUserName = .Data(2)
             objMysqlSession.MysqlPassword = .Data(3)
             objMysqlSession.MysqlDbName = .Data(4)
+            objMysqlSession.MysqlPingTime = PingTime
         End With
     End Sub
 End Module

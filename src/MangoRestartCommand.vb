@@ -1,0 +1,75 @@
+Partial Module CommandSystem
+    ''' <summary>
+    ''' Runs one line from the queue: a "!" line is chat, anything else a command with its
+    ''' parameters.
+    ''' </summary>
+    Private Sub MangoRestartCommand(ByVal CQ As CommandQuery)
+        Dim Command As CommandProcessor.Command
+        Dim App As CApplication
+
+        If Trim(CQ.Cmd) = "" Then Exit Sub
+        If Left(CQ.Cmd, 1) = "!" Then
+            OutLog(NewCData(CQ.Aggressor & ": " & Mid(CQ.Cmd, 2), cfontChat), TimeStamp())
+            PlaySound(ChatSound)
+            Exit Sub
+        End If
+
+        OutLog(NewCData(CQ.Aggressor & "> " & CQ.Cmd, cfontEcho))
+        ' A format error is reported and the thread goes on with the next line.
+        On Error Resume Next
+        Command = CommandProcessor.ProcessCommand(CQ.Cmd, False, True, False)
+        If Err.Number Then
+            OutLog(NewCData(Err.Description, cfontError))
+            Exit Sub
+        End If
+        On Error GoTo 0
+
+        Select Case Command.CommmandName
+            Case "help"
+                If Allowed(CQ, 0) Then ShowCommandList()
+            Case "restartall"
+                If Allowed(CQ, pRestartAll) Then AppManager.RestartServers()
+            Case "disableall"
+                If Allowed(CQ, pDisableAll) Then AppManager.ShutdownServers()
+            Case "enableall"
+                If Allowed(CQ, pEnableAll) Then AppManager.StartServers()
+            Case "enable"
+                If Not Allowed(CQ, pEnable) Then Exit Sub
+                App = ServerFromParams(Command)
+                If Not IsNothing(App) Then App.ThreadStart()
+            Case "disable"
+                If Not Allowed(CQ, pDisable) Then Exit Sub
+                App = ServerFromParams(Command)
+                If Not IsNothing(App) Then App.SafeKill(CApplication.KillMode.kmForever)
+            Case "restart"
+                If Not Allowed(CQ, pRestart) Then Exit Sub
+                App = ServerFromParams(Command)
+                If Not IsNothing(App) Then App.SafeRestart()
+            Case "fullrestart"
+                If Not Allowed(CQ, pFullRestart) Then Exit Sub
+                ShutdownAll(False, False, True)
+                InitGlobals()
+                If LoadSettings() Then InitThreads()
+            Case "quit"
+                ' ShutdownAll first aborts this thread, so it runs on the window's thread.
+                If Allowed(CQ, pQuit) Then MainWindow.BeginInvoke(New MethodInvoker(Sub() ShutdownAll(False)))
+            Case Else
+                OutLog(NewCData("Неизвестная команда: " & Command.CommmandName & ". Список команд: Help", cfontError))
+        End Select
+    End Sub
+
+    Private Function Allowed(ByVal CQ As CommandQuery, ByVal Privilege As Byte) As Boolean
+        If CQ.AccessLevel >= Privilege Then Return True
+        OutLog(NewCData("Недостаточно прав: нужен уровень " & Privilege & ", у вас " & CQ.AccessLevel, cfontError))
+        Return False
+    End Function
+
+    Private Function ServerFromParams(ByVal Command As CommandProcessor.Command) As CApplication
+        If IsNothing(Command.Params) Then
+            OutLog(NewCData("Не указано имя сервера", cfontError))
+            Return Nothing
+        End If
+        ServerFromParams = CommandProcessor.FindServerByName(Command.Params(0))
+        If IsNothing(ServerFromParams) Then OutLog(NewCData("Сервер не найден: " & Command.Params(0), cfontError))
+    End Function
+End Module
