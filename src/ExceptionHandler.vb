@@ -5,6 +5,8 @@ Module ExceptionHandler
     ''' returns without waiting.
     ''' </summary>
     Public Sub HandleCrash(ByVal Crash As ErrObject, ByVal Except As Exception, ByVal AdditionalInfo As String)
+        ' Under Mono a thread stopped by Abort reaches its On Error handler too: a stop, not a crash.
+        If TypeOf Except Is Threading.ThreadAbortException Then Exit Sub
         Dim deleg As New deleg_HandleCrash(AddressOf Safe_HandleCrash)
         MainWindow.BeginInvoke(deleg, Crash, Except, AdditionalInfo)
     End Sub

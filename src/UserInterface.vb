@@ -69,13 +69,21 @@ Module UserInterface
             Exit Sub
         End If
         With MainWindow.txtConsole
+            ' The whole line goes in first and its parts are coloured after: Mono's RichTextBox
+            ' gives appended text the format of the text before it.
+            Dim Start As Integer = .TextLength
+            Dim Line As String = ""
             For Each Part As CData In Data
-                .SelectionStart = .TextLength
+                Line &= Part.Text
+            Next
+            .AppendText(Line & vbLf)
+            For Each Part As CData In Data
+                .Select(Start, Part.Text.Length)
                 .SelectionFont = Part.Font.objFont
                 .SelectionColor = Color.FromArgb(Part.Font.ArgbColor)
-                .SelectedText = Part.Text
+                Start += Part.Text.Length
             Next
-            .AppendText(vbLf)
+            .Select(.TextLength, 0)
             .ScrollToCaret()
         End With
     End Sub
