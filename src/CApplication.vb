@@ -527,6 +527,8 @@ FailOutput:
 Crashed:
         HandleCrash(Err, Err.GetException, "Сбой в CApplication: " + Name)
         Kill(KillMode.kmOnce)
+        ' The thread ends here: SafeKill must not wait for it, and ThreadStart may create a new one.
+        ThreadState = False
         MustKill = KillMode.kmNone
         ' The error is raised again after cleanup, so the thread ends with it.
         Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
@@ -544,7 +546,7 @@ Crashed:
 
     Public Sub ThreadStart()
 
-        ' Prevents a second worker thread. ThreadState is cleared only by a kmForever kill.
+        ' Prevents a second worker thread. ThreadState is cleared by a kmForever kill or a crash.
         If ThreadState Then Exit Sub
         ThreadState = True
 
