@@ -12,11 +12,14 @@ Module Main
     Declare Function PostMessage Lib "user32" Alias "PostMessageA" (ByVal hWnd As Integer, ByVal Msg As UShort, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
     Declare Function ShowWindow Lib "user32" Alias "ShowWindow" (ByVal hWnd As Integer, ByVal nCmdShow As Short) As Integer
     Declare Function SetWindowText Lib "user32" Alias "SetWindowTextA" (ByVal hWnd As Integer, ByVal Text As String) As Integer
+    Declare Sub memcpy_uint_int Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Integer, ByRef Source As UInteger, ByVal Length As Integer)
+    ''' <summary>
+    ''' The nCmdShow values of ShowWindow that CApplication uses.
+    ''' </summary>
     Public Enum ShowWindowCmd As Short
         SW_HIDE = 0
         SW_SHOW = 5
     End Enum
-    Declare Sub memcpy_uint_int Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Integer, ByRef Source As UInteger, ByVal Length As Integer)
     ''' <summary>
     ''' Busy-waits while pumping messages, so timers and UI handlers run during the wait; a Mil of
     ''' zero or less returns after one pass.

@@ -34,16 +34,13 @@ Partial Module CommandSystem
             Case "enableall"
                 If Allowed(CQ, pEnableAll) Then AppManager.StartServers()
             Case "enable"
-                If Not Allowed(CQ, pEnable) Then Exit Sub
-                App = ServerFromParams(Command)
+                App = AllowedServer(CQ, pEnable, Command)
                 If Not IsNothing(App) Then App.ThreadStart()
             Case "disable"
-                If Not Allowed(CQ, pDisable) Then Exit Sub
-                App = ServerFromParams(Command)
+                App = AllowedServer(CQ, pDisable, Command)
                 If Not IsNothing(App) Then App.SafeKill(CApplication.KillMode.kmForever)
             Case "restart"
-                If Not Allowed(CQ, pRestart) Then Exit Sub
-                App = ServerFromParams(Command)
+                App = AllowedServer(CQ, pRestart, Command)
                 If Not IsNothing(App) Then App.SafeRestart()
             Case "fullrestart"
                 If Not Allowed(CQ, pFullRestart) Then Exit Sub
@@ -64,12 +61,16 @@ Partial Module CommandSystem
         Return False
     End Function
 
-    Private Function ServerFromParams(ByVal Command As CommandProcessor.Command) As CApplication
+    ''' <summary>
+    ''' The server that the command names, where the level allows the command; else Nothing.
+    ''' </summary>
+    Private Function AllowedServer(ByVal CQ As CommandQuery, ByVal Privilege As Byte, ByVal Command As CommandProcessor.Command) As CApplication
+        If Not Allowed(CQ, Privilege) Then Return Nothing
         If IsNothing(Command.Params) Then
             OutLog(NewCData("Не указано имя сервера", cfontError))
             Return Nothing
         End If
-        ServerFromParams = CommandProcessor.FindServerByName(Command.Params(0))
-        If IsNothing(ServerFromParams) Then OutLog(NewCData("Сервер не найден: " & Command.Params(0), cfontError))
+        AllowedServer = CommandProcessor.FindServerByName(Command.Params(0))
+        If IsNothing(AllowedServer) Then OutLog(NewCData("Сервер не найден: " & Command.Params(0), cfontError))
     End Function
 End Module
