@@ -72,11 +72,7 @@ Module UserInterface
             ' The whole line goes in first and its parts are coloured after: Mono's RichTextBox
             ' gives appended text the format of the text before it.
             Dim Start As Integer = .TextLength
-            Dim Line As String = ""
-            For Each Part As CData In Data
-                Line &= Part.Text
-            Next
-            .AppendText(Line & vbLf)
+            .AppendText(String.Concat(Data.Select(Function(Part) Part.Text)) & vbLf)
             For Each Part As CData In Data
                 .Select(Start, Part.Text.Length)
                 .SelectionFont = Part.Font.objFont
@@ -99,7 +95,7 @@ Module UserInterface
 
     Public Sub PlaySound(ByVal SoundFile As String)
         If SoundFile = "" Then Exit Sub
-        My.Computer.Audio.Play(SoundFile, AudioPlayMode.Background)
+        My.Computer.Audio.Play(SoundFile)
     End Sub
 
     ''' <summary>
