@@ -58,15 +58,21 @@ Public Class ServerTests
     End Sub
 
     <Fact>
-    Public Sub NothingStartsWhileADatabaseIsDown()
-        WriteConf(StubApp("World", "mangosd.conf"), "AppUseMysql 5")
+    Public Sub ACrashIsReportedAndNothingStartsWhileADatabaseIsDown()
+        WriteConf(StubApp("World", "mangosd.conf"), "AppUseMysql 5", "EnableBalloons 3000")
         LoadSettings()
         Dim App As CApplication = Apps(0)
         App.CharactersDb.MysqlDbName = "nosuchdb"
+        App.Proc = Process.Start("true")
+        App.Proc.WaitForExit()
+        App.Active = True
+
         CallPrivate(App, "Check")
+        Assert.True(ConsoleShows("[World] СБОЙ СЕРВЕРА"))
+        Assert.NotEqual(0, FindWindow(Nothing, "Сбой сервера: World"))
         Assert.False(GetType(CApplication).GetField("SqlOk", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(App))
-        Assert.Null(App.Proc)
         Assert.True(App.LoginDb.Connected)
+        Assert.DoesNotContain("Запуск", ConsoleText())
         CallPrivate(App, "CloseSqlConnections")
     End Sub
 End Class
