@@ -43,9 +43,12 @@ Partial Module CommandSystem
                 Threading.Thread.Sleep(CommandCheckInterval)
             End While
 
-            ' The Collection holds the structure as an Object, and it is converted back here.
-            CQ = CommandQueue.Item(1)
-            CommandQueue.Remove(1)
+            ' The Collection holds the structure as an Object, and it is converted back here. It
+            ' is not thread-safe, so the window's thread adds under the same lock.
+            SyncLock CommandQueue
+                CQ = CommandQueue.Item(1)
+                CommandQueue.Remove(1)
+            End SyncLock
 
             MangoRestartCommand(CQ)
         End While
@@ -73,7 +76,9 @@ Err:
         CQ.Cmd = Command
         CQ.Aggressor = Aggressor
         CQ.AccessLevel = AccessLevel
-        CommandQueue.Add(CQ)
+        SyncLock CommandQueue
+            CommandQueue.Add(CQ)
+        End SyncLock
     End Sub
 
     Public Sub ShowCommandList()

@@ -27,6 +27,17 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub LinesQueuedWhileTheWorkerTakesThemAreAllRun()
+        Dim Deadline As Date = Now.AddSeconds(1)
+        Do While Now < Deadline
+            PutCommandToQueue("")
+        Loop
+        PutCommandToQueue("!последняя строка")
+        Assert.True(ConsoleShows("последняя строка"))
+        Assert.DoesNotContain("СБОЙ", ConsoleText())
+    End Sub
+
+    <Fact>
     Public Sub DisableEndsTheWorkerOfAKnownServer()
         ' A database that refuses the login keeps the worker from starting the server.
         WriteConf(StubApp("World", "mangosd.conf"), "AppUseMysql 5")
