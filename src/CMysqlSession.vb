@@ -19,7 +19,7 @@ Public Class CMysqlSession
     Private Const MYSQL_OPT_COMPRESS As Integer = 1
     Private Declare Sub mysql_close Lib "libmySQL" (ByVal hMYSQL As Integer)
     Private Declare Function mysql_init Lib "libmySQL" (ByVal hMYSQL As Integer) As Integer
-    Private Declare Function mysql_options Lib "libmySQL" (ByVal hMYSQL As Integer, ByVal lOption As Integer, ByVal sArg As String) As Integer
+    Private Declare Function mysql_options Lib "libmySQL" (ByVal hMYSQL As Integer, ByVal lOption As Integer, ByRef lArg As Integer) As Integer
     Private Declare Function mysql_ping Lib "libmySQL" (ByVal hMYSQL As Integer) As Integer
     Private Declare Function mysql_real_connect Lib "libmySQL" (ByVal hMYSQL As Integer, ByVal sHostName As String, ByVal sUserName As String, ByVal sPassword As String, ByVal sDbName As String, ByVal lPortNum As Integer, ByVal sSocketName As String, ByVal lFlags As Integer) As Integer
 
@@ -91,6 +91,9 @@ Public Class CMysqlSession
                     ' After a fresh connect, the applications are checked at once instead of
                     ' waiting for the next cycle.
                     Call CheckAppsNow()
+                Else
+                    ' A failed connect still holds the handle that mysql_init allocated.
+                    Call mysql_close(MysqlHandle)
                 End If
             End If
             ' Clearing the flag releases any caller waiting in the loop above.
