@@ -24,13 +24,15 @@ Partial Module CommandSystem
         End If
         On Error GoTo 0
 
+        ' SafeKill pumps the window's messages while it waits: the commands that stop servers run it
+        ' on the window's thread, as Mono's window hangs when another thread pumps them.
         Select Case Command.CommmandName
             Case "help"
                 If Allowed(CQ, 0) Then ShowCommandList()
             Case "restartall"
-                If Allowed(CQ, pRestartAll) Then AppManager.RestartServers()
+                If Allowed(CQ, pRestartAll) Then MainWindow.Invoke(New MethodInvoker(AddressOf AppManager.RestartServers))
             Case "disableall"
-                If Allowed(CQ, pDisableAll) Then AppManager.ShutdownServers()
+                If Allowed(CQ, pDisableAll) Then MainWindow.Invoke(New MethodInvoker(AddressOf AppManager.ShutdownServers))
             Case "enableall"
                 If Allowed(CQ, pEnableAll) Then AppManager.StartServers()
             Case "enable"
@@ -38,13 +40,13 @@ Partial Module CommandSystem
                 If Not IsNothing(App) Then App.ThreadStart()
             Case "disable"
                 App = AllowedServer(CQ, pDisable, Command)
-                If Not IsNothing(App) Then App.SafeKill(CApplication.KillMode.kmForever)
+                If Not IsNothing(App) Then MainWindow.Invoke(New Action(Of CApplication.KillMode)(AddressOf App.SafeKill), CApplication.KillMode.kmForever)
             Case "restart"
                 App = AllowedServer(CQ, pRestart, Command)
-                If Not IsNothing(App) Then App.SafeRestart()
+                If Not IsNothing(App) Then MainWindow.Invoke(New MethodInvoker(AddressOf App.SafeRestart))
             Case "fullrestart"
                 If Not Allowed(CQ, pFullRestart) Then Exit Sub
-                ShutdownAll(False, False, True)
+                MainWindow.Invoke(New MethodInvoker(Sub() ShutdownAll(False, False, True)))
                 InitGlobals()
                 If LoadSettings() Then InitThreads()
             Case "quit"
