@@ -141,7 +141,7 @@ AppReadConfig_Err:
         PrintLine(UserConfig)
         PrintLine(UserConfig, "# Шрифт и цвета поля ввода")
         PrintLine(UserConfig, "# txtInput FontName Color BackColor Size")
-        PrintLine(UserConfig, "txtInput  """ & InputBoxFont.objFont.Name & """  """ & Hex(InputBoxFont.ArgbColor) & """  """ & Hex(InputBoxBackColor.ToArgb) & """  " & InputBoxFont.objFont.SizeInPoints)
+        PrintLine(UserConfig, "txtInput  """ & InputBoxFont.objFont.Name.Replace("""", """""") & """  """ & Hex(InputBoxFont.ArgbColor) & """  """ & Hex(InputBoxBackColor.ToArgb) & """  " & InputBoxFont.objFont.SizeInPoints)
 
         ' /Сохраняем шрифт поля ввода
         PrintLine(UserConfig)

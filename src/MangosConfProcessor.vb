@@ -19,6 +19,8 @@ Module MangosConfProcessor
         EnvironmentFile = FreeFile()
         Temp1 = objApp.ConfPath
         FileOpen(EnvironmentFile, Temp1, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
+        ' An error while the file is open closes it before it goes on to the caller.
+        On Error GoTo ConfError
 
         ConfLogsDir = ""
         ConfLogFile = ""
@@ -70,6 +72,7 @@ Module MangosConfProcessor
         Loop
 
         FileClose(EnvironmentFile)
+        On Error GoTo 0
 
         If ConfLogFile <> "" Then
             ConfLogsDir = My.Computer.FileSystem.CombinePath(objApp.WorkingDir, ConfLogsDir)
@@ -87,6 +90,10 @@ Module MangosConfProcessor
         Else
             OutLog(Target(objApp.Name), NewCData("Настоятельно рекомендуется включить лог-файл!", cfontWarning))
         End If
+        Exit Sub
+ConfError:
+        FileClose(EnvironmentFile)
+        Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     ' Обрабатывает строку подключения к БД, избавляя её от лишних пробелов
     Public Function ProcessConnectionString(ByVal Str As String) As ConnectionString
