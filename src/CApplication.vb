@@ -156,9 +156,9 @@ Public Class CApplication
                 ' &H10 is WM_CLOSE. It asks the server to shut down on its own and gives it
                 ' AppCloseTime ms before the process is killed.
                 PostMessage(WindowHandle, &H10, 0, 0)
-                Dim tTickCount As Integer = My.Computer.Clock.TickCount + AppCloseTime
+                Dim tTickCount As Long = TickCount64() + AppCloseTime
 RespWait:
-                If My.Computer.Clock.TickCount > tTickCount Then
+                If TickCount64() > tTickCount Then
                     OutLog(Target(Name), NewCData("Не отвечает, завершение процесса", cfontError), TimeStamp())
                 Else
                     System.Threading.Thread.Sleep(20)
@@ -263,12 +263,12 @@ Ended:
 
             Active = True
 
-            Dim StartWaitTickCount As Integer
-            StartWaitTickCount = My.Computer.Clock.TickCount + AppWindowInitTime
+            Dim StartWaitTickCount As Long
+            StartWaitTickCount = TickCount64() + AppWindowInitTime
             WindowHandle = 0
             Do
 
-                If My.Computer.Clock.TickCount > StartWaitTickCount Then GoTo FailOutput
+                If TickCount64() > StartWaitTickCount Then GoTo FailOutput
                 If Not Started() Then GoTo FailOutput
                 System.Threading.Thread.Sleep(20)
 
@@ -297,7 +297,7 @@ Ended:
 
                     If My.Computer.FileSystem.FileExists(sLogFile) Then Exit Do
 
-                    If My.Computer.Clock.TickCount > StartWaitTickCount Then
+                    If TickCount64() > StartWaitTickCount Then
                         OutLog(Target(Name), NewCData("Сервер не создал лог-файл", cfontError))
                         GoTo FailOutput
                     End If
@@ -327,7 +327,7 @@ Ended:
                 SetStarted()
             End If
 
-            StartTickCount = My.Computer.Clock.TickCount
+            StartTickCount = TickCount64()
             ' For example, RestartInterval = 120 gives a stop at 7,200,000 ms after start.
             StopTickCount = StartTickCount + (RestartInterval * 60000)
             Exit Sub
@@ -397,7 +397,7 @@ FailOutput:
         If Started() And (MustKill = KillMode.kmNone) Then
 
             ' Example: StartTime = 300 aborts the start if it is not confirmed within 5 minutes.
-            If (StartTime > 0) And Not AppStarted And (My.Computer.Clock.TickCount > StartTickCount + (StartTime * 1000)) Then
+            If (StartTime > 0) And Not AppStarted And (TickCount64() > StartTickCount + (StartTime * 1000)) Then
                 OutLog(Target(Name), NewCData("Запуск прерван по тайм-ауту" + StrAttempts(), cfontError))
 
                 Dim KM As KillMode
@@ -415,7 +415,7 @@ FailOutput:
 
             ' The periodic restart counts only once the start is confirmed.
             If AppStarted And (RestartInterval <> 0) Then
-                CRestartInterval = My.Computer.Clock.TickCount >= StopTickCount
+                CRestartInterval = TickCount64() >= StopTickCount
             Else
                 CRestartInterval = False
             End If
@@ -496,23 +496,23 @@ FailOutput:
 
         On Error GoTo Crashed
 
-        Dim MustCheckTick As Integer = 0
-        Dim MustPingTick As Integer = 0
+        Dim MustCheckTick As Long = 0
+        Dim MustPingTick As Long = 0
 
         Do
-            If My.Computer.Clock.TickCount >= MustCheckTick Or MustCheck Then
+            If TickCount64() >= MustCheckTick Or MustCheck Then
                 MustCheck = False
                 Check()
-                MustCheckTick = My.Computer.Clock.TickCount + CheckInterval
+                MustCheckTick = TickCount64() + CheckInterval
             End If
-            If My.Computer.Clock.TickCount >= MustPingTick Then
+            If TickCount64() >= MustPingTick Then
                 SqlCheck()
                 ' When healthy, pings wait PingInterval. After a failure they are retried every
                 ' CheckInterval.
                 If SqlOk = True Then
-                    MustPingTick = My.Computer.Clock.TickCount + PingInterval
+                    MustPingTick = TickCount64() + PingInterval
                 Else
-                    MustPingTick = My.Computer.Clock.TickCount + CheckInterval
+                    MustPingTick = TickCount64() + CheckInterval
                 End If
             End If
             ' Kills asked for by other threads run here, so they never overlap Check. The reset
@@ -605,16 +605,24 @@ Module CommonCheckSystem
 
     Private CheckSystemThread As System.Threading.Thread
 
+    ''' <summary>
+    ''' Milliseconds, as My.Computer.Clock.TickCount, but 64-bit: it neither overflows nor wraps
+    ''' to negative after 24.9 days of uptime.
+    ''' </summary>
+    Public Function TickCount64() As Long
+        Return Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
+    End Function
+
     Private Sub CheckSystemThreadProc()
 
         On Error GoTo Crashed
 
-        Dim MustCheckTick As Integer
+        Dim MustCheckTick As Long
 
         Do
-            If My.Computer.Clock.TickCount >= MustCheckTick Then
+            If TickCount64() >= MustCheckTick Then
                 CheckWindows()
-                MustCheckTick = My.Computer.Clock.TickCount + CheckInterval
+                MustCheckTick = TickCount64() + CheckInterval
             End If
             System.Threading.Thread.Sleep(100)
         Loop
