@@ -256,7 +256,7 @@ Ended:
         Proc.StartInfo.FileName = FilePath
         Proc.StartInfo.WorkingDirectory = WorkingDir
         Proc.StartInfo.UseShellExecute = False
-        Proc.StartInfo.Arguments = "-c " + ConfPath
+        Proc.StartInfo.Arguments = "-c """ + ConfPath + """"
 
         If Not Proc.Start() Then
         Else

@@ -7,7 +7,12 @@ Public Class ServerTests
 
     <Fact>
     Public Sub AServerStartsWithItsConfAndIsRefusedAfterItsAttempts()
-        WriteConf(StubApp("Realm", "realmd.conf"), "AppStartConfirm ""ready""", "AppStartAttempts 1")
+        ' In a folder whose name holds a space, the conf's path still reaches the server whole.
+        Dim Folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(ProgramDir, "Realm server")).FullName
+        For Each Name As String In {"server.sh", "realmd.conf"}
+            IO.File.Copy(IO.Path.Combine(ProgramDir, "../../../../stubs", Name), IO.Path.Combine(Folder, Name), True)
+        Next
+        WriteConf("App ""Realm"" ""Realm server/server.sh"" ""realmd.conf""", "AppStartConfirm ""ready""", "AppStartAttempts 1")
         LoadSettings()
         Apps(0).ThreadStart()
         Assert.True(ConsoleShows("[Realm] Запуск (попытка 1 из 1)"))
