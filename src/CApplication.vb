@@ -136,7 +136,7 @@ Public Class CApplication
         End If
     End Sub
 
-    Private Function FindInLog(ByVal LData As String, ByVal Str As String, ByVal MaxPos As Integer) As Boolean
+    Private Function FindInLog(ByVal LData As String, ByVal Str As String, ByRef MaxPos As Integer) As Boolean
         Dim f As Integer
         f = InStr(LData, Str, CompareMethod.Text)
         If f > 0 Then
@@ -323,7 +323,7 @@ Ended:
                 On Error GoTo 0
             End If
             ' With no confirmation text or no log, the server counts as started at once.
-            If (StartConfirm = "") Or (LogFile = "") Then
+            If (StartConfirm = "") Or (LogNum = 0) Then
                 SetStarted()
             End If
 
