@@ -530,8 +530,6 @@ Crashed:
         ' The thread ends here: SafeKill must not wait for it, and ThreadStart may create a new one.
         ThreadState = False
         MustKill = KillMode.kmNone
-        ' The error is raised again after cleanup, so the thread ends with it.
-        Err.Raise(Err.Number, Err.Source, Err.Description, Err.HelpFile, Err.HelpContext)
 
     End Sub
 
