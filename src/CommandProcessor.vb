@@ -4,7 +4,7 @@ Module CommandProcessor
     ''' Params as Nothing.
     ''' </summary>
     Structure Command
-        Dim CommmandName As String
+        Dim CommandName As String
         Dim Params() As String
     End Structure
 
@@ -31,11 +31,11 @@ Module CommandProcessor
         ' InStr is 1-based, so iSpace - 1 is the length of the name.
         iSpace = InStr(Trimmed, " ")
         If iSpace = 0 Then
-            ProcessCommand.CommmandName = StrLCase(Trimmed, LCaseCommand)
+            ProcessCommand.CommandName = StrLCase(Trimmed, LCaseCommand)
             Exit Function
         End If
 
-        ProcessCommand.CommmandName = StrLCase(Left(Trimmed, iSpace - 1), LCaseCommand) 'берем имя
+        ProcessCommand.CommandName = StrLCase(Left(Trimmed, iSpace - 1), LCaseCommand) 'берем имя
         ' The tail keeps its leading space. That space is skipped because the first parameter is
         ' still empty.
         Trimmed = Mid(Trimmed, iSpace)

@@ -32,7 +32,7 @@ Module Configuration
 
             Command = CommandProcessor.ProcessCommand(FileLine, True, True, False)
 
-            Select Case Command.CommmandName
+            Select Case Command.CommandName
 
                 Case "checkinterval"
                     CommonCheckSystem.CheckInterval = Command.Params(0)
@@ -161,7 +161,7 @@ Module Configuration
                 Case ""
 
                 Case Else
-                    Err.Raise(-1, , "Неизвестная команда: " + Command.CommmandName)
+                    Err.Raise(-1, , "Неизвестная команда: " + Command.CommandName)
             End Select
         Loop
         FileClose(FileNumber)

@@ -29,38 +29,38 @@ Module GUIConfiguration
             Cmd = CommandProcessor.ProcessCommand(ConfigString, True, True, False)
             ' Names are compared in lower case, while SaveUserData writes them mixed-case. Unknown
             ' names are skipped and later lines override earlier ones.
-            If Cmd.CommmandName = "windowleft" Then
+            If Cmd.CommandName = "windowleft" Then
                 MainWindow.Left = Cmd.Params(0)
-            ElseIf Cmd.CommmandName = "windowtop" Then
+            ElseIf Cmd.CommandName = "windowtop" Then
                 MainWindow.Top = Cmd.Params(0)
-            ElseIf Cmd.CommmandName = "windowwidth" Then
+            ElseIf Cmd.CommandName = "windowwidth" Then
                 MainWindow.Width = Cmd.Params(0)
-            ElseIf Cmd.CommmandName = "windowheight" Then
+            ElseIf Cmd.CommandName = "windowheight" Then
                 MainWindow.Height = Cmd.Params(0)
-            ElseIf Cmd.CommmandName = "windowstate" Then
+            ElseIf Cmd.CommandName = "windowstate" Then
                 ' Set after the bounds, which SaveUserData records in the Normal state.
                 MainWindow.WindowState = CInt(Cmd.Params(0))
-            ElseIf Cmd.CommmandName = "cfontnormal" Then
+            ElseIf Cmd.CommandName = "cfontnormal" Then
                 ' Size goes through CByte, so 9.75 points becomes 10 and sizes above 255 end the
                 ' load.
                 cfontNormal = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfontwarning" Then
+            ElseIf Cmd.CommandName = "cfontwarning" Then
                 cfontWarning = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfontmarked" Then
+            ElseIf Cmd.CommandName = "cfontmarked" Then
                 cfontMarked = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfonterror" Then
+            ElseIf Cmd.CommandName = "cfonterror" Then
                 cfontError = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfonttimestamp" Then
+            ElseIf Cmd.CommandName = "cfonttimestamp" Then
                 cfontTimestamp = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfontecho" Then
+            ElseIf Cmd.CommandName = "cfontecho" Then
                 cfontEcho = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfonttarget" Then
+            ElseIf Cmd.CommandName = "cfonttarget" Then
                 cfontTarget = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "cfontchat" Then
+            ElseIf Cmd.CommandName = "cfontchat" Then
                 cfontChat = NewCFont(Cmd.Params(0), ConvertColor(Cmd.Params(1)), CByte(Cmd.Params(2)))
-            ElseIf Cmd.CommmandName = "consolebackcolor" Then
+            ElseIf Cmd.CommandName = "consolebackcolor" Then
                 ConsoleBackColor = Color.FromArgb(ConvertColor(Cmd.Params(0)))
-            ElseIf Cmd.CommmandName = "txtinput" Then
+            ElseIf Cmd.CommandName = "txtinput" Then
                 ' Parameter order here is font, fore color, back color, size, unlike cfont lines
                 ' where size is third.
                 InputBoxBackColor = Color.FromArgb(ConvertColor(Cmd.Params(2)))

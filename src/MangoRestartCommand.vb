@@ -26,7 +26,7 @@ Partial Module CommandSystem
 
         ' SafeKill pumps the window's messages while it waits: the commands that stop servers run it
         ' on the window's thread, as Mono's window hangs when another thread pumps them.
-        Select Case Command.CommmandName
+        Select Case Command.CommandName
             Case "help"
                 If Allowed(CQ, 0) Then ShowCommandList()
             Case "restartall"
@@ -53,7 +53,7 @@ Partial Module CommandSystem
                 ' ShutdownAll first aborts this thread, so it runs on the window's thread.
                 If Allowed(CQ, pQuit) Then MainWindow.BeginInvoke(New MethodInvoker(Sub() ShutdownAll(False)))
             Case Else
-                OutLog(NewCData("Неизвестная команда: " & Command.CommmandName & ". Список команд: Help", cfontError))
+                OutLog(NewCData("Неизвестная команда: " & Command.CommandName & ". Список команд: Help", cfontError))
         End Select
     End Sub
 
