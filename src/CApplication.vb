@@ -153,15 +153,15 @@ Public Class CApplication
             FileClose()
 
             If Not WindowHandle = 0 Then
-                ' &H10 is WM_CLOSE. It asks the server to shut down on its own and gives it
+                ' WM_CLOSE asks the server to shut down on its own and gives it
                 ' AppCloseTime ms before the process is killed.
-                PostMessage(WindowHandle, &H10, 0, 0)
+                PostMessage(WindowHandle, WM_CLOSE, 0, 0)
                 Dim tTickCount As Long = TickCount64() + AppCloseTime
 RespWait:
                 If TickCount64() > tTickCount Then
                     OutLog(Target(Name), NewCData("Не отвечает, завершение процесса", cfontError), TimeStamp())
                 Else
-                    System.Threading.Thread.Sleep(20)
+                    System.Threading.Thread.Sleep(ThreadWaitInterval)
                     ' The loop ends on exit or timeout. A timeout falls through to Proc.Kill.
                     If Started() Then GoTo RespWait
                     GoTo Ended
@@ -175,7 +175,7 @@ RespWait:
 
             ' Waiting for the exit keeps a later Start from overlapping the old process.
             Do
-                System.Threading.Thread.Sleep(20)
+                System.Threading.Thread.Sleep(ThreadWaitInterval)
             Loop Until Not Started()
 
         End If
@@ -270,7 +270,7 @@ Ended:
 
                 If TickCount64() > StartWaitTickCount Then GoTo FailOutput
                 If Not Started() Then GoTo FailOutput
-                System.Threading.Thread.Sleep(20)
+                System.Threading.Thread.Sleep(ThreadWaitInterval)
 
                 Proc.Refresh()
                 WindowHandle = Proc.MainWindowHandle
@@ -304,7 +304,7 @@ Ended:
 
                     If Not Started() Then GoTo FailOutput
 
-                    System.Threading.Thread.Sleep(20)
+                    System.Threading.Thread.Sleep(ThreadWaitInterval)
                     ' A kill request made during startup abandons the start, and the loop in
                     ' CAppThreadProc carries out the kill.
                     If MustKill <> KillMode.kmNone Then Exit Sub
@@ -521,7 +521,7 @@ FailOutput:
                 Kill(MustKill)
                 MustKill = KillMode.kmNone
             End If
-            System.Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(ThreadSleepInterval)
         Loop
 
 Crashed:
@@ -622,7 +622,7 @@ Module CommonCheckSystem
                 CheckWindows()
                 MustCheckTick = TickCount64() + CheckInterval
             End If
-            System.Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(ThreadSleepInterval)
         Loop
 
 Crashed:
@@ -658,7 +658,7 @@ Crashed:
             If Err Then
                 OutLog(NewCData("Обнаружено окно: " + vStr, cfontWarning), TimeStamp())
                 ' WM_CLOSE asks the dialog to close.
-                PostMessage(Err, &H10, 0, 0)
+                PostMessage(Err, WM_CLOSE, 0, 0)
             End If
         Next
 

@@ -82,7 +82,7 @@ Module ExceptionHandler
         If Err.Number = 0 Then
             Call OutLog(NewCData("Креш-дамп успешно записан: " & path, cfontWarning))
             Call OutLog(NewCData("Пожалуйста, опишите найденный баг и выложите креш-дамп по адресу:", cfontNormal))
-            Call OutLog(NewCData("http://support.example/showthread.php?t=1", cfontNormal))
+            Call OutLog(NewCData(SupportAddress, cfontNormal))
         Else
             Call OutLog(NewCData("Не удалось правильно записать креш-дамп", cfontWarning))
             Call OutLog(NewCData("Возможно файл """ & path & """ поврежден", cfontWarning))
