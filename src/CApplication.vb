@@ -220,7 +220,7 @@ Ended:
     End Function
 
     Private Sub Start()
-        Dim g As Date
+        Dim StartDate As Date
         Dim LogDate As Date
         Dim sLogFile As String
 
@@ -250,7 +250,7 @@ Ended:
         End If
 
 
-        g = Now()
+        StartDate = Now()
 
         Proc = New System.Diagnostics.Process
         Proc.StartInfo.FileName = FilePath
@@ -286,8 +286,8 @@ Ended:
                 Do
                     If LogTimeStamp Then
                         ' The server stamps its log with its own start time, which can be later
-                        ' than g. Every second from g up to now is tried.
-                        LogDate = g
+                        ' than StartDate. Every second from StartDate up to now is tried.
+                        LogDate = StartDate
                         Do
                             sLogFile = GenerateLogFileName(LogDate)
                             If My.Computer.FileSystem.FileExists(sLogFile) Then Exit Do
@@ -648,17 +648,17 @@ Crashed:
 
     Private Sub CheckWindows()
 
-        Dim Err As Integer
+        Dim hWnd As Integer
         Dim vStr As String
 
         ' FindWindow matches the exact title and returns one window, so at most one window per
         ' title is closed each interval.
         For Each vStr In ErrWindows
-            Err = FindWindow(Nothing, vStr)
-            If Err Then
+            hWnd = FindWindow(Nothing, vStr)
+            If hWnd Then
                 OutLog(NewCData("Обнаружено окно: " + vStr, cfontWarning), TimeStamp())
                 ' WM_CLOSE asks the dialog to close.
-                PostMessage(Err, WM_CLOSE, 0, 0)
+                PostMessage(hWnd, WM_CLOSE, 0, 0)
             End If
         Next
 
