@@ -10,30 +10,29 @@ Module MangosConfProcessor
     Public Sub ProcessMangosConf(ByRef objApp As CApplication)
         ' Обрабатывает конфигурационный файл приложения
 
-        Dim EnvironmentFile As Integer
-        Dim BufferString, Temp1, Temp2, ConfLogFile, ConfLogsDir As String
-        Dim CommentPos As Integer
+        Dim ConfFile As Integer
+        Dim BufferString, Value, ConfLogFile, ConfLogsDir As String
+        Dim EqualsPos As Integer
         Dim tempChar As Byte
         Dim App As CApplication
 
-        EnvironmentFile = FreeFile()
-        Temp1 = objApp.ConfPath
-        FileOpen(EnvironmentFile, Temp1, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
+        ConfFile = FreeFile()
+        FileOpen(ConfFile, objApp.ConfPath, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
         ' An error while the file is open closes it before it goes on to the caller.
         On Error GoTo ConfError
 
         ConfLogsDir = ""
         ConfLogFile = ""
 
-        Do While Not EOF(EnvironmentFile)
+        Do While Not EOF(ConfFile)
             BufferString = ""
             ' Zero keeps the first pass from appending; each pass appends the byte read on the
             ' pass before.
             tempChar = 0
             Do
                 If tempChar >= 32 And tempChar <= 127 Then BufferString &= Chr(tempChar)
-                FileGet(EnvironmentFile, tempChar)
-            Loop While Not EOF(EnvironmentFile) And tempChar <> 13 And tempChar <> 10
+                FileGet(ConfFile, tempChar)
+            Loop While Not EOF(ConfFile) And tempChar <> 13 And tempChar <> 10
             ' Adds the last byte read, needed at end of file where no line break follows.
             If tempChar >= 32 And tempChar <= 127 Then BufferString &= Chr(tempChar)
 
@@ -43,35 +42,35 @@ Module MangosConfProcessor
             If Left$(BufferString, 1) = "[" And Right$(BufferString, 1) = "]" Then 'включение раздела
                 Continue Do
             Else
-                CommentPos = InStr(BufferString, "=")
+                EqualsPos = InStr(BufferString, "=")
                 ' A non-comment line without "=" aborts the whole parse.
-                If CommentPos = 0 Then Err.Raise(-1, , "Ошибка в файле конфигурации: " & Temp1)
+                If EqualsPos = 0 Then Err.Raise(-1, , "Ошибка в файле конфигурации: " & objApp.ConfPath)
 
-                Temp2 = Trim(Mid$(BufferString, CommentPos + 1))
-                BufferString = LCase(Trim(Left$(BufferString, CommentPos - 1)))
+                Value = Trim(Mid$(BufferString, EqualsPos + 1))
+                BufferString = LCase(Trim(Left$(BufferString, EqualsPos - 1)))
 
-                If Left(Temp2, 1) = """" And Right(Temp2, 1) = """" Then Temp2 = Mid(Temp2, 2, Temp2.Length - 2)
+                If Left(Value, 1) = """" And Right(Value, 1) = """" Then Value = Mid(Value, 2, Value.Length - 2)
                 ' Keys match in any case; unknown keys are ignored and a repeated key keeps its
                 ' last value.
                 Select Case BufferString
                     Case "logsdir"
-                        ConfLogsDir = Temp2
+                        ConfLogsDir = Value
                     Case "logfile"
-                        ConfLogFile = Temp2
+                        ConfLogFile = Value
                     Case "logtimestamp"
-                        objApp.LogTimeStamp = CBool(Temp2)
+                        objApp.LogTimeStamp = CBool(Value)
                     Case "logindatabaseinfo"
-                        objApp.LoginConnectionString = Temp2
+                        objApp.LoginConnectionString = Value
                     Case "worlddatabaseinfo"
-                        objApp.WorldConnectionString = Temp2
+                        objApp.WorldConnectionString = Value
                     Case "characterdatabaseinfo"
-                        objApp.CharactersConnectionString = Temp2
+                        objApp.CharactersConnectionString = Value
                 End Select
             End If
 
         Loop
 
-        FileClose(EnvironmentFile)
+        FileClose(ConfFile)
         On Error GoTo 0
 
         If ConfLogFile <> "" Then
@@ -92,7 +91,7 @@ Module MangosConfProcessor
         End If
         Exit Sub
 ConfError:
-        FileClose(EnvironmentFile)
+        FileClose(ConfFile)
         Err.Raise(Err.Number, Err.Source, Err.Description)
     End Sub
     ' Обрабатывает строку подключения к БД, избавляя её от лишних пробелов
