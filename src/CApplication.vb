@@ -107,7 +107,6 @@ Public Class CApplication
         ' Line breaks are dropped so that text split across two reads still joins up in LogData.
         Str = Str.Replace(Chr(13), "")
         Str = Str.Replace(Chr(10), "")
-        Str = Str.Replace(Chr(10), "")
 
         LogData = LogData + Str
 
@@ -258,8 +257,7 @@ Ended:
         Proc.StartInfo.UseShellExecute = False
         Proc.StartInfo.Arguments = "-c """ + ConfPath + """"
 
-        If Not Proc.Start() Then
-        Else
+        If Proc.Start() Then
 
             Active = True
 

@@ -57,8 +57,6 @@ Public Class CMysqlSession
     End Sub
     Public Sub CheckConnection()
 
-        Dim Status As Byte
-
         ' An empty host disables MySQL checking entirely.
         If MysqlHost = "" Then Exit Sub
         ' DoEvents can re-enter this method, so a second caller waits for the running check to
@@ -73,7 +71,6 @@ Public Class CMysqlSession
             ' it.
             MysqlChecking = True
             If Connected Then
-                Status = 0
                 If Not PingMysql() Then
                     ' The dead handle is closed before reconnecting; a successful reconnect keeps
                     ' Connected True and logs nothing.

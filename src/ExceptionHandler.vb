@@ -91,6 +91,6 @@ Module ExceptionHandler
     End Sub
     Private Function GenerateCrashDumpFileName(ByVal Time As Date) As String
         ' The "0#" format pads each field to two digits.
-        Return "Crash_" & Format(Time.Day, "0#") & "." & Format(Time.Month, "0#") & "." & CStr(Time.Year) & "_" & Format(Time.Hour, "0#") & "-" & Format(Time.Minute, "0#") & "-" & Format(Time.Second, "0#") & ".log"
+        Return "Crash_" & Format(Time.Day, "0#") & "." & Format(Time.Month, "0#") & "." & Time.Year & "_" & Format(Time.Hour, "0#") & "-" & Format(Time.Minute, "0#") & "-" & Format(Time.Second, "0#") & ".log"
     End Function
 End Module

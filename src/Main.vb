@@ -1,7 +1,7 @@
 Module Main
     Public Const WM_CLOSE As UShort = &H10S
     Public Const SupportAddress As String = "http://support.example/showthread.php?t=1"
-    Public VersionString As String = CStr(My.Application.Info.Version.Major) & "." & CStr(My.Application.Info.Version.Minor) & "." & CStr(My.Application.Info.Version.Build)
+    Public VersionString As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build
     Public MainWindow As frmMain
     Public Apps As CApplication() = {}
     Public ErrWindows As String() = {}
@@ -36,7 +36,7 @@ Module Main
     ''' </summary>
     Public Sub ShutdownAll(ByVal Confirm As Boolean, Optional ByVal Quit As Boolean = True, Optional ByVal SaveGUIConfig As Boolean = True)
         If Confirm Then
-            If MsgBoxResult.No = MsgBox("Вы действительно хотите завершить все сервера и MangoRestart?", CType(MsgBoxStyle.YesNo, MsgBoxStyle) Or MsgBoxStyle.Question Or MsgBoxStyle.Critical) Then Exit Sub
+            If MsgBoxResult.No = MsgBox("Вы действительно хотите завершить все сервера и MangoRestart?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.Critical) Then Exit Sub
         End If
         ' The stop command is issued first, and only when quitting.
         If Quit Then CommandSystemStop()
