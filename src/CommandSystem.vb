@@ -2,7 +2,7 @@ Partial Module CommandSystem
     Private CommandRunning As Boolean
 
     Private Structure CommandQuery
-        Dim Cmd, Aggressor As String
+        Dim Cmd, Sender As String
         Dim AccessLevel As Byte
     End Structure
 
@@ -71,10 +71,10 @@ Err:
         CommandSystemThread = Nothing
     End Sub
 
-    Public Sub PutCommandToQueue(ByVal Command As String, Optional ByVal Aggressor As String = LocalName, Optional ByVal AccessLevel As Byte = LocalLevel)
+    Public Sub PutCommandToQueue(ByVal Command As String, Optional ByVal Sender As String = LocalName, Optional ByVal AccessLevel As Byte = LocalLevel)
         Dim CQ As CommandQuery
         CQ.Cmd = Command
-        CQ.Aggressor = Aggressor
+        CQ.Sender = Sender
         CQ.AccessLevel = AccessLevel
         SyncLock CommandQueue
             CommandQueue.Add(CQ)

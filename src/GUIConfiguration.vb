@@ -10,7 +10,7 @@ Module GUIConfiguration
     Public Sub LoadUserConfig()
         ' Any failure while reading closes the file and calls InitUserInterface instead of logging
         ' success.
-        On Error GoTo AppReadConfig_Err
+        On Error GoTo LoadUserConfig_Err
 
         Dim ConfigString, UserConfigPath As String
         Dim UserConfig, LastLine As Integer
@@ -72,7 +72,7 @@ Module GUIConfiguration
         OutLog(NewCData("Настройки интерфейса загружены", cfontNormal))
         OutLog()
         Exit Sub
-AppReadConfig_Err:
+LoadUserConfig_Err:
         FileClose(UserConfig)
         InitUserInterface()
     End Sub

@@ -9,12 +9,12 @@ Partial Module CommandSystem
 
         If Trim(CQ.Cmd) = "" Then Exit Sub
         If Left(CQ.Cmd, 1) = "!" Then
-            OutLog(NewCData(CQ.Aggressor & ": " & Mid(CQ.Cmd, 2), cfontChat), TimeStamp())
+            OutLog(NewCData(CQ.Sender & ": " & Mid(CQ.Cmd, 2), cfontChat), TimeStamp())
             PlaySound(ChatSound)
             Exit Sub
         End If
 
-        OutLog(NewCData(CQ.Aggressor & "> " & CQ.Cmd, cfontEcho))
+        OutLog(NewCData(CQ.Sender & "> " & CQ.Cmd, cfontEcho))
         ' A format error is reported and the thread goes on with the next line.
         On Error Resume Next
         Command = CommandProcessor.ProcessCommand(CQ.Cmd, False, True, False)
